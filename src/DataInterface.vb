@@ -152,7 +152,7 @@ Public Class DataInterface
                 paramSub(1) = m_ds.GetNewParameter("@parentid", newId)
                 paramSub(2) = m_ds.GetNewParameter("@name", sub_Node.Name)
                 paramSub(3) = m_ds.GetNewParameter("@displayname", sub_Node.DisplayName)
-                paramSub(4) = m_ds.GetNewParameter("@description", Description)
+                paramSub(4) = m_ds.GetNewParameter("@description", sub_Node.Description)
                 paramSub(5) = m_ds.GetNewParameter("@valuetype", sub_Node.ValueType)
                 paramSub(6) = m_ds.GetNewParameter("@nodetype", sub_Node.NodeType)
 
