@@ -139,4 +139,75 @@ CREATE OR REPLACE PROCEDURE spGetNodesInfo(sourceid INT)
 CREATE OR REPLACE PROCEDURE spGetSubNodes(sourceId INT, parentid INT)
     SELECT * FROM Nodes n WHERE n.SourceId = sourceId AND n.ParentNodeId = parentid ORDER BY n.NodeId//
 
+CREATE OR REPLACE PROCEDURE spSetNodeValue(sourceId INT, nodeid INT, valuetype INT, valint INT, valfloat FLOAT,
+    valstr VARCHAR(1000), valtime DATETIME(3))
+BEGIN
+    DECLARE logtime DATETIME(3) DEFAULT IFNULL(valtime, NOW(3));
+    INSERT INTO LogValues (SourceId, NodeId, Sequence, ValueType, ValueInt, ValueFloat, ValueString, LogTime)
+        SELECT sourceId, nodeid, IFNULL(MAX(l.Sequence), 0) + 1, valuetype, valint, valfloat, valstr, logtime
+        FROM LogValues l WHERE l.SourceId = sourceId AND l.NodeId = nodeid;
+    UPDATE Nodes n SET n.ValueType = valuetype, n.ValueInt = valint, n.ValueFloat = valfloat, n.ValueString = valstr,
+        n.ValueTime = logtime
+    WHERE n.SourceId = sourceId AND n.NodeId = nodeid;
+END//
+
+CREATE OR REPLACE PROCEDURE spGetNodeValue(sourceId INT, nodeid INT)
+BEGIN
+    DECLARE t INT;
+    DECLARE i INT;
+    DECLARE f FLOAT;
+    DECLARE s VARCHAR(1000);
+    SELECT n.ValueType, n.ValueInt, n.ValueFloat, n.ValueString INTO t, i, f, s
+        FROM Nodes n WHERE n.SourceId = sourceId AND n.NodeId = nodeid;
+    IF t = 1 THEN SELECT i; ELSEIF t = 2 THEN SELECT f; ELSE SELECT s; END IF;
+END//
+
+CREATE OR REPLACE PROCEDURE spGetNodeValueTime(sourceId INT, nodeid INT)
+    SELECT n.ValueTime FROM Nodes n WHERE n.SourceId = sourceId AND n.NodeId = nodeid//
+
+CREATE OR REPLACE PROCEDURE spGetNewestLogValue(sourceId INT, nodeid INT)
+BEGIN
+    DECLARE t INT;
+    DECLARE i INT;
+    DECLARE f FLOAT;
+    DECLARE s VARCHAR(1000);
+    SELECT l.ValueType, l.ValueInt, l.ValueFloat, l.ValueString INTO t, i, f, s
+        FROM LogValues l WHERE l.SourceId = sourceId AND l.NodeId = nodeid ORDER BY l.Sequence DESC LIMIT 1;
+    IF t = 1 THEN SELECT i; ELSEIF t = 2 THEN SELECT f; ELSE SELECT s; END IF;
+END//
+
+CREATE OR REPLACE PROCEDURE spGetNodeHistory(sourceId INT, nodeid INT, startsequence INT, startlogtime DATETIME(3),
+    endlogtime DATETIME(3))
+    SELECT * FROM LogValues l
+    WHERE l.SourceId = sourceId AND l.NodeId = nodeid AND (startsequence IS NULL OR l.Sequence >= startsequence)
+        AND (startlogtime IS NULL OR l.LogTime >= startlogtime) AND (endlogtime IS NULL OR l.LogTime <= endlogtime)
+    ORDER BY l.LogTime, l.Sequence//
+
+CREATE OR REPLACE PROCEDURE spGetSourceHistory(sourceId INT, startlogtime DATETIME(3))
+    SELECT * FROM LogValues l WHERE l.SourceId = sourceId AND l.LogTime >= startlogtime
+    ORDER BY l.LogTime, l.NodeId, l.Sequence//
+
+CREATE OR REPLACE PROCEDURE spGetHistory(startlogtime DATETIME(3))
+    SELECT * FROM LogValues l WHERE l.LogTime >= startlogtime ORDER BY l.LogTime, l.SourceId, l.NodeId, l.Sequence//
+
+CREATE OR REPLACE PROCEDURE spGetLogValue(sourceId INT, nodeid INT, logtime DATETIME(3))
+    SELECT * FROM LogValues l WHERE l.SourceId = sourceId AND l.NodeId = nodeid AND l.LogTime = logtime
+    ORDER BY l.Sequence//
+
+CREATE OR REPLACE PROCEDURE spCreateTempLogValuesTable()
+BEGIN
+    DROP TABLE IF EXISTS TempLogValues;
+    CREATE TABLE TempLogValues LIKE LogValues;
+END//
+
+CREATE OR REPLACE PROCEDURE spFinishImport()
+BEGIN
+    INSERT INTO LogValues SELECT * FROM TempLogValues;
+    UPDATE Nodes n JOIN TempLogValues t ON t.SourceId = n.SourceId AND t.NodeId = n.NodeId
+    SET n.ValueType = t.ValueType, n.ValueInt = t.ValueInt, n.ValueFloat = t.ValueFloat, n.ValueString = t.ValueString,
+        n.ValueTime = t.LogTime
+    WHERE t.Sequence = (SELECT MAX(m.Sequence) FROM TempLogValues m WHERE m.SourceId = t.SourceId AND m.NodeId = t.NodeId);
+    DELETE FROM TempLogValues;
+END//
+
 DELIMITER ;

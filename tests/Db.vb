@@ -8,9 +8,11 @@ Module Db
         Return If(Environment.GetEnvironmentVariable(name), fallback)
     End Function
 
+    Public ReadOnly Settings As String() = {Setting("DORLELIN_DB_SERVER", "localhost"), Setting("DORLELIN_DB_NAME", "ade"),
+                                     Setting("DORLELIN_DB_USER", "dorlelin"), Setting("DORLELIN_DB_PASSWORD", "dorlelin")}
+
     Sub Connect()
-        DataInterface.InitDataSource(Setting("DORLELIN_DB_SERVER", "localhost"), Setting("DORLELIN_DB_NAME", "ade"),
-                                     Setting("DORLELIN_DB_USER", "dorlelin"), Setting("DORLELIN_DB_PASSWORD", "dorlelin"))
+        DataInterface.InitDataSource(Settings(0), Settings(1), Settings(2), Settings(3))
     End Sub
 
     ''' <summary>
