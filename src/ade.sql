@@ -210,4 +210,26 @@ BEGIN
     DELETE FROM TempLogValues;
 END//
 
+CREATE OR REPLACE PROCEDURE spGetNodeStateText(state INT)
+    SELECT t.Text FROM NodeStateTexts t WHERE t.State = state//
+
+CREATE OR REPLACE PROCEDURE spGetStateProperties(state INT)
+    SELECT * FROM StateProperties p WHERE p.State = state//
+
+CREATE OR REPLACE PROCEDURE spAssignNodeToHID(sourceId INT, nodeid INT, hid VARCHAR(100), ASSIGN_TYPE VARCHAR(50))
+    INSERT INTO NodeHIDAssigns (SourceId, NodeId, HID, ASSIGN_TYPE) VALUES (sourceId, nodeid, hid, IFNULL(ASSIGN_TYPE, ''))//
+
+CREATE OR REPLACE PROCEDURE spGetAssignedNodes(hid VARCHAR(100))
+    SELECT * FROM NodeHIDAssigns a WHERE a.HID = hid//
+
+CREATE OR REPLACE PROCEDURE spGetAssignedHIDs(sourceid INT, nodeid INT)
+    SELECT * FROM NodeHIDAssigns a WHERE a.SourceId = sourceid AND a.NodeId = nodeid ORDER BY a.HID//
+
+CREATE OR REPLACE PROCEDURE spDeleteNodeToHIDAssign(sourceId INT, nodeid INT, hid VARCHAR(100))
+    DELETE FROM NodeHIDAssigns
+    WHERE NodeHIDAssigns.SourceId = sourceId AND NodeHIDAssigns.NodeId = nodeid AND NodeHIDAssigns.HID = hid//
+
+CREATE OR REPLACE PROCEDURE spDeleteNodeToHIDAssigns(sourceId INT, nodeid INT)
+    DELETE FROM NodeHIDAssigns WHERE NodeHIDAssigns.SourceId = sourceId AND NodeHIDAssigns.NodeId = nodeid//
+
 DELIMITER ;
