@@ -633,7 +633,7 @@ Public Class DataInterface
             ret.ValueDisplayFormat = If(IsDBNull(row("ValueFormat")), "", row("ValueFormat").ToString)
             ' Scale stays Nothing, not an empty string, when the column is null, unlike Unit,
             ' UnitLong and ValueDisplayFormat.
-            ret.Scale = If(IsDBNull(row("Scale")), Nothing, row("Scale").ToString)
+            ret.Scale = If(IsDBNull(row("Scale")), Nothing, CType(row("Scale"), Decimal?))
 
 
             ' Only the value column matching ValueType is read. Any other ValueType leaves Value
@@ -676,7 +676,7 @@ Public Class DataInterface
             node.Unit = If(IsDBNull(row("Unit")), "", row("Unit").ToString)
             node.UnitLong = If(IsDBNull(row("Unit_Long")), "", row("Unit_Long").ToString)
             node.ValueDisplayFormat = If(IsDBNull(row("ValueFormat")), "", row("ValueFormat").ToString)
-            node.Scale = If(IsDBNull(row("Scale")), Nothing, row("Scale").ToString)
+            node.Scale = If(IsDBNull(row("Scale")), Nothing, CType(row("Scale"), Decimal?))
 
             Select Case node.ValueType
 

@@ -74,6 +74,14 @@ Public Class NodeTests
         Dim listed = DataInterface.GetNodesInfo(sourceId).Single()
         Assert.Equal({"bar", "Bar", "N2"}, {listed.Unit, listed.UnitLong, listed.ValueDisplayFormat})
         Assert.Equal(0.1D, listed.Scale.Value)
+
+        Dim unscaledId = DataInterface.CreateNode(sourceId, "t", "T", "unit without scale", LogValueTypes.Float, NodeTypes.ValueNode)
+        DataInterface.SetNodeUnit(guid, unscaledId, 1)
+        Dim unscaled = DataInterface.GetNodeInfo(sourceId, unscaledId)
+        Assert.Null(unscaled.Scale)
+        Assert.Null(DataInterface.GetNodesInfo(sourceId).Last().Scale)
+        unscaled.Value = 21.5
+        Assert.Equal("21.5 °C", unscaled.NodeValueFormattedShort)
     End Sub
 
     <Fact>
