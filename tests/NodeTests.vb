@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 Public Class NodeTests
 
     <Fact>

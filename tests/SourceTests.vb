@@ -5,8 +5,12 @@ Public Class SourceTests
         DataInterface.InitDataSource(Nothing)
         Dim ex = Assert.Throws(Of Exception)(Function() DataInterface.GetSources())
         Assert.Equal("Datasource not initialized", ex.Message)
+        DataInterface.InitDataSource(New TORTERIOSqlServerDS(Settings(0), Settings(1), Settings(2), Settings(3)))
+        Assert.True(DataInterface.Initialized)
+        Assert.NotNull(DataInterface.GetSources())
         Connect()
         Assert.True(DataInterface.Initialized)
+        Assert.NotNull(DataInterface.GetSources())
     End Sub
 
     <Fact>

@@ -1,5 +1,3 @@
-Imports TORTERIO.XMLStructure
-
 Public Class ValueTests
 
     Private ReadOnly t0 As New DateTime(2030, 5, 6, 7, 8, 9, 123)

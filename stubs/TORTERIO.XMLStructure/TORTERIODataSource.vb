@@ -7,11 +7,7 @@ Public MustInherit Class TORTERIODataSource
 
     Public Property Connection As DbConnection
 
-    Public Overridable Sub OpenConnection()
-        If Connection.State <> ConnectionState.Open Then
-            Connection.Open()
-        End If
-    End Sub
+    Public MustOverride Sub OpenConnection()
 
     Public MustOverride Function GetNewParameter(name As String, value As Object) As DbParameter
 

@@ -1,6 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports MySqlConnector
-
 ''' <summary>
 ''' Stand-in for the maker's SQL Server data source. SQL Server cannot run on these machines, so
 ''' this opens MariaDB with the same four settings, in the session's sql_mode MSSQL, which takes
