@@ -37,8 +37,7 @@ CREATE TABLE IF NOT EXISTS Nodes (
     ValueFloat FLOAT NULL,
     ValueString VARCHAR(1000) NULL,
     ValueTime DATETIME(3) NOT NULL,
-    UnitId INT NULL,
-    KEY (SourceId)
+    UnitId INT NULL
 );
 
 -- Columns in the order of DataInterface.BulkCreateTable.
@@ -52,16 +51,14 @@ CREATE TABLE IF NOT EXISTS LogValues (
     ValueBool BOOLEAN NULL,
     ValueString VARCHAR(1000) NULL,
     LogTime DATETIME(3) NOT NULL,
-    PRIMARY KEY (SourceId, NodeId, Sequence),
-    KEY (LogTime)
+    PRIMARY KEY (SourceId, NodeId, Sequence)
 );
 
 CREATE TABLE IF NOT EXISTS NodeHIDAssigns (
     SourceId INT NOT NULL,
     NodeId INT NOT NULL,
     HID VARCHAR(100) NOT NULL,
-    ASSIGN_TYPE VARCHAR(50) NOT NULL,
-    KEY (HID)
+    ASSIGN_TYPE VARCHAR(50) NOT NULL
 );
 
 -- Keyed by the values of NodeStates.
