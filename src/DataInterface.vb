@@ -399,16 +399,18 @@ Public Class DataInterface
         ' reader must list its columns in the destination table's column order. It runs on the
         ' shared connection with no transaction. TableLock holds a bulk update lock on the target
         ' for the whole copy.
-        Dim BulkCopy As New Data.SqlClient.SqlBulkCopy(m_ds.Connection, SqlClient.SqlBulkCopyOptions.TableLock, Nothing)
-        BulkCopy.DestinationTableName = TableName
-        BulkCopy.WriteToServer(Table)
+        Using BulkCopy As New Data.SqlClient.SqlBulkCopy(m_ds.Connection, SqlClient.SqlBulkCopyOptions.TableLock, Nothing)
+            BulkCopy.DestinationTableName = TableName
+            BulkCopy.WriteToServer(Table)
+        End Using
 
     End Sub
 
     Public Shared Sub BulkInsert(TableName As String, reader As IDataReader)
-        Dim BulkCopy As New Data.SqlClient.SqlBulkCopy(m_ds.Connection, SqlClient.SqlBulkCopyOptions.TableLock, Nothing)
-        BulkCopy.DestinationTableName = TableName
-        BulkCopy.WriteToServer(reader)
+        Using BulkCopy As New Data.SqlClient.SqlBulkCopy(m_ds.Connection, SqlClient.SqlBulkCopyOptions.TableLock, Nothing)
+            BulkCopy.DestinationTableName = TableName
+            BulkCopy.WriteToServer(reader)
+        End Using
     End Sub
 
     ''' <summary>
