@@ -193,7 +193,7 @@ Public Class DataInterface
             Param(6) = m_ds.GetNewParameter("@nodetype", nodeType)
             m_ds.OpenConnection()
             transaction = m_ds.Connection.BeginTransaction()
-            Dim ret As Integer = m_ds.ExcecuteProcedureSkalar("ade.spSetNodeInfo", transaction, Param)
+            m_ds.ExcecuteProcedureSkalar("ade.spSetNodeInfo", transaction, Param)
             transaction.Commit()
             transaction.Dispose()
         Catch ex As Exception
@@ -221,7 +221,7 @@ Public Class DataInterface
             Param(2) = m_ds.GetNewParameter("@UnitId", UnitId)
             m_ds.OpenConnection()
             transaction = m_ds.Connection.BeginTransaction()
-            Dim ret As Integer = m_ds.ExcecuteProcedureSkalar("ade.spSetNodeUnit", transaction, Param)
+            m_ds.ExcecuteProcedureSkalar("ade.spSetNodeUnit", transaction, Param)
             transaction.Commit()
             transaction.Dispose()
         Catch ex As Exception
@@ -244,7 +244,7 @@ Public Class DataInterface
             Param(1) = m_ds.GetNewParameter("@nodeid", nodeId)
             m_ds.OpenConnection()
             transaction = m_ds.Connection.BeginTransaction()
-            Dim ret As Integer = m_ds.ExcecuteProcedureSkalar("ade.spDeleteNode", transaction, Param)
+            m_ds.ExcecuteProcedureSkalar("ade.spDeleteNode", transaction, Param)
             transaction.Commit()
             transaction.Dispose()
 
