@@ -370,14 +370,14 @@ Public Class DataInterface
         ' before the temp table is created.
         m_BulkActive = True
         m_StartSequences.Clear()
-        For Each nss In nodes
+        For Each node In nodes
             Dim bn As New BulkNodeInfo
             ' Stores the highest existing sequence of each node, or 0 when the node has no values.
             ' For example, a node with rows 1 to 41 stores 41.
-            bn.Sequence = m_ds.GetValue("select isnull(max(sequence),0) from ade.LogValues where SourceId=" & nss.SourceId & " and NodeId=" & nss.NodeId)
+            bn.Sequence = m_ds.GetValue("select isnull(max(sequence),0) from ade.LogValues where SourceId=" & node.SourceId & " and NodeId=" & node.NodeId)
             ' Keyed by Node instance, so passing the same Node twice throws ArgumentException from
             ' Add.
-            m_StartSequences.Add(nss, bn)
+            m_StartSequences.Add(node, bn)
         Next
         m_ds.ExcecuteProcedureSkalar("ade.spCreateTempLogValuesTable")
         ' Returns the shared dictionary itself rather than a copy, so EndBulkInsert or the next
@@ -780,9 +780,9 @@ Public Class DataInterface
             ' The procedure filters only by hid, so source and assign type are filtered here in
             ' the DataTable. A Nothing assignType matches an empty string. Single quotes are
             ' doubled for the Select expression syntax. With several matches, the first row wins.
-            Dim row = tbl.Select($"sourceId = {sourceId} and ASSIGN_TYPE = '{If(assignType, "").Replace("'", "''")}'")
-            If row.Count > 0 Then
-                ret = GetNodeInfo(sourceId, row(0)("NodeId"))
+            Dim rows = tbl.Select($"sourceId = {sourceId} and ASSIGN_TYPE = '{If(assignType, "").Replace("'", "''")}'")
+            If rows.Count > 0 Then
+                ret = GetNodeInfo(sourceId, rows(0)("NodeId"))
             End If
         End If
 
