@@ -235,13 +235,13 @@ Public Class Node
         End Set
     End Property
 
-    Private m_ValueFormat As String
+    Private m_ValueDisplayFormat As String
     Public Property ValueDisplayFormat As String
         Get
-            Return m_ValueFormat
+            Return m_ValueDisplayFormat
         End Get
         Set(value As String)
-            m_ValueFormat = value
+            m_ValueDisplayFormat = value
         End Set
     End Property
 
