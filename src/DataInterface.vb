@@ -461,9 +461,9 @@ Public Class DataInterface
         row("SourceId") = SourceId
         row("NodeId") = NodeId
         row("Sequence") = sequence
-        ' Every row gets ValueType 2 and only ValueFloat is filled. ValueInt, ValueBool and
+        ' Every row gets ValueType Float and only ValueFloat is filled. ValueInt, ValueBool and
         ' ValueString stay DBNull.
-        row("ValueType") = 2
+        row("ValueType") = LogValueTypes.Float
         row("ValueFloat") = Value
         row("LogTime") = LogTime
         Table.Rows.Add(row)
